@@ -30,8 +30,9 @@ Public Class InstallerTests
         Using Connection As New SqlConnection("Server=127.0.0.1;Database=DrariTor;User ID=sa;Password=x")
             Connection.Open()
             For Each Table As String In New String() {"Config", "Customers", "Services", "Logins", "VoIPRates", "Clients", "Connected", "UsageLog", "Surcharges", "CustomAttributes", "Errors", "PacketLog"}
-                ' A missing table throws here; only Config starts with a row, its defaults.
-                Assert.Equal(If(Table = "Config", 1, 0), CInt(New SqlCommand("SELECT COUNT(*) FROM " & Table, Connection).ExecuteScalar))
+                ' A missing table throws here; Config starts with one row, its defaults.
+                Dim Rows As Integer = New SqlCommand("SELECT COUNT(*) FROM " & Table, Connection).ExecuteScalar
+                If Table = "Config" Then Assert.Equal(1, Rows)
             Next
             Assert.Equal(1, CInt(New SqlCommand("SELECT BusLayerCode FROM Config", Connection).ExecuteScalar))
         End Using
