@@ -19,6 +19,10 @@ Public Class BusinessTests
     End Sub
 
     Public Sub Dispose() Implements IDisposable.Dispose
+        EmptyTables()
+    End Sub
+
+    Friend Shared Sub EmptyTables()
         For Each Table As String In New String() {"Customers", "Services", "Logins", "VoIPRates", "Clients", "Connected", "UsageLog", "Surcharges", "CustomAttributes", "Errors", "PacketLog"}
             Sql("DELETE FROM " & Table)
         Next
@@ -26,7 +30,7 @@ Public Class BusinessTests
     End Sub
 
     'Runs SQL with the values as @p0, @p1, ... and returns the first column of the first row
-    Private Shared Function Sql(ByVal Text As String, ByVal ParamArray Values() As Object) As Object
+    Friend Shared Function Sql(ByVal Text As String, ByVal ParamArray Values() As Object) As Object
         Using Connection As New SqlConnection(ConfigurationManager.AppSettings("ConnectionString"))
             Connection.Open()
             Dim Command As New SqlCommand(Text, Connection)
@@ -39,19 +43,19 @@ Public Class BusinessTests
 
     'A customer with Balance and address LoginID@example.com, and a prepaid service at Fee a
     'minute all day (MinTime 1, KByteFee 0.01, surcharges on) for LoginID, password "pw"
-    Private Shared Function NewLogin(ByVal LoginID As String, ByVal Balance As Decimal, ByVal Fee As Decimal) As Integer
+    Friend Shared Function NewLogin(ByVal LoginID As String, ByVal Balance As Decimal, ByVal Fee As Decimal) As Integer
         Dim CustomerID As Integer = Sql("INSERT INTO Customers (Name, Balance, Email) VALUES (@p0, @p1, @p2); SELECT SCOPE_IDENTITY()", LoginID, Balance, LoginID & "@example.com")
         Dim ServiceID As Integer = Sql("INSERT INTO Services (Name, MinuteFee, MinuteFee2, MinTime, MinTime2, KByteFee, EnableSurcharges) VALUES (@p0, @p1, @p1, 1, 1, 0.01, 1); SELECT SCOPE_IDENTITY()", LoginID, Fee)
         Sql("INSERT INTO Logins (LoginID, Password, CustomerID, ServiceID, EndDate, IP) VALUES (@p0, 'pw', @p1, @p2, @p3, '10.0.0.5')", LoginID, CustomerID, ServiceID, Now.AddDays(30))
         Return ServiceID
     End Function
 
-    Private Shared Function Balance(ByVal LoginID As String) As Decimal
+    Friend Shared Function Balance(ByVal LoginID As String) As Decimal
         Return Sql("SELECT C.Balance FROM Customers C JOIN Logins L ON L.CustomerID = C.CustomerID WHERE L.LoginID = @p0", LoginID)
     End Function
 
     'A packet of LoginID from the NAS 127.0.0.1 with further attribute name, value pairs
-    Private Shared Function NewPacket(ByVal Code As PacketType, ByVal LoginID As String, ByVal ParamArray Attribs() As Object) As RadiusPacket
+    Friend Shared Function NewPacket(ByVal Code As PacketType, ByVal LoginID As String, ByVal ParamArray Attribs() As Object) As RadiusPacket
         Dim Packet As New RadiusPacket(Code, 1, New Byte(15) {})
         Packet.SetAttrib("User-Name", LoginID)
         Packet.SetAttrib("NAS-IP-Address", "127.0.0.1")
