@@ -217,7 +217,7 @@ Public Class RegWiz
         Try
             WS = New MelretroLicensing.EvoLicWS()
             'this is just to make our WS faster
-            WS.Url = "https://licensing.example/licensews.asmx"
+            WS.Url = System.Configuration.ConfigurationManager.AppSettings("LicenseServerUrl")
             LicenseData = WS.Register(OldHash, NewHash, Me.txtUserName.Text, Me.txtPassword.Text, "RADIUSSERVER", EvoAsmName.Version.ToString)
         Catch ex3 As Exception
             Me.lblMessage.Text = "Unable to communicate to Melretro License Server."
