@@ -22,7 +22,7 @@ Public Class DictionaryTests
 
     <Fact>
     Public Sub WithoutFileTheDictionaryIsEmpty()
-        Dim Path As String = AppDomain.CurrentDomain.BaseDirectory & "radius.txt"
+        Dim Path As String = IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "radius.txt")
         File.Move(Path, Path & ".off")
         Try
             Dictionary.Load()

@@ -747,7 +747,7 @@ Public Class Business
 	Private Function LoadMessage(ByVal FileName As String) As MailMessage
 		Dim xmldoc As New XmlDocument
 		Try
-			xmldoc.Load(System.AppDomain.CurrentDomain.BaseDirectory & FileName)
+			xmldoc.Load(System.IO.Path.Combine(System.AppDomain.CurrentDomain.BaseDirectory, FileName))
 		Catch e As XmlException
 			Settings.RadiusLog.WriteEntry(vbNewLine & "Error in LoadMessage: (" & FileName & ")" & Tools.GetAllErrorMessages(e), EventLogEntryType.Error)
 		End Try

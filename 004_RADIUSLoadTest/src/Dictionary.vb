@@ -64,7 +64,7 @@ Public Class Dictionary
         Dim ss As String
         Try
             'Открываем файл для чтения
-            tfIn = New System.IO.StreamReader(System.AppDomain.CurrentDomain.BaseDirectory & "radius.txt")
+            tfIn = New System.IO.StreamReader(System.IO.Path.Combine(System.AppDomain.CurrentDomain.BaseDirectory, "radius.txt"))
             Do While True
                 line = tfIn.ReadLine()
                 If line Is Nothing Then Exit Do
