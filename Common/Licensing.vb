@@ -1,5 +1,4 @@
 Imports System.Net.NetworkInformation
-Imports System.Security.Cryptography
 Imports System.Security.Cryptography.Xml
 Imports System.Xml
 

@@ -1,10 +1,3 @@
-Imports System.Configuration
-Imports System.Data.SqlClient
-Imports System.IO
-Imports System.Net
-Imports System.Net.Sockets
-Imports Melretro.RADIUS.Common
-
 ' Business on database DrariTor, installed once on the SQL Server stand-in; every test makes its
 ' own logins and leaves the tables as installed. NotifyByEmail needs the mail sink that .ci/run
 ' starts (its folder in SMTP_MAILDIR).

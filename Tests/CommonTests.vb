@@ -1,8 +1,4 @@
-Imports System.Net
-Imports System.Net.Sockets
 Imports System.Security.Cryptography
-Imports System.Text
-Imports Melretro.RADIUS.Common
 
 Public Class CommonTests
     Private Shared ReadOnly Secret As Byte() = Encoding.UTF7.GetBytes("testing123")

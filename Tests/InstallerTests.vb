@@ -1,5 +1,4 @@
 Imports System.Configuration.Install
-Imports System.Data.SqlClient
 
 ' Needs the SQL Server stand-in on 127.0.0.1:1433 with no DrariTor database yet, and stubs/ on PATH
 ' for regsvr32 (.ci/run starts and sets both).

@@ -1,8 +1,3 @@
-Imports System.IO
-Imports System.Net
-Imports System.Net.Sockets
-Imports Melretro.RADIUS.Common
-
 ' The service as Main creates it, started once: it answers on UDP 1812 and 1813 of this machine.
 ' The NAS is 127.0.0.1 with secret "nas-secret"; realm "remote" is proxied to 127.0.0.1:18120.
 Public Class ServerTests

@@ -1,8 +1,3 @@
-Imports System.IO
-Imports System.Net
-Imports System.Net.Sockets
-Imports System.ServiceProcess
-Imports System.Threading
 Imports BusLayer
 
 'Служба RADIUS: принимает пакеты на портах 1812 и 1813 и передаёт их Business
