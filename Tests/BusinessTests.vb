@@ -72,11 +72,22 @@ Public Class BusinessTests
     Public Sub VoIPChargesTheRateOfTheLongestPrefix()
         Dim ServiceID As Integer = NewLogin("voip", 6, 1)
         Sql("INSERT INTO VoIPRates (ServiceID, Prefix, MinuteFee, MinuteFee2) VALUES (@p0, '49', 0.6, 0.6); INSERT INTO VoIPRates (ServiceID, Prefix, MinuteFee, MinuteFee2) VALUES (@p0, '4930', 0.3, 0.3)", ServiceID)
+        'The service's period ends within a minute, long before the balance runs out
+        Sql("UPDATE Services SET StartTime = @p1, EndTime = @p1 WHERE ServiceID = @p0", ServiceID, Now.AddMinutes(1).ToString("HH:mm:ss"))
         Settings.EnableVoIP = True
         Dim Packet As RadiusPacket = NewPacket(PacketType.Access_Request, "voip", "Called-Station-Id", "4930123")
         Assert.Equal(1, Business.Authenticate(Packet))
         Assert.Equal(1200L, CLng(Packet.GetAttribValue("Session-Timeout")))
         Assert.Equal("h323-credit-time=1200", Packet.GetAttribValue("h323-credit-time"))
+    End Sub
+
+    <Fact>
+    Public Sub VoIPAccountingWithoutCallTypeIsIgnored()
+        NewLogin("voip", 6, 1)
+        Settings.EnableVoIP = True
+        Business.AccountingStart(NewPacket(PacketType.Accounting_Request, "voip", "Acct-Status-Type", 1, "Acct-Session-Id", "v1"))
+        Business.AccountingStop(NewPacket(PacketType.Accounting_Request, "voip", "Acct-Status-Type", 2, "Acct-Session-Id", "v1", "Acct-Session-Time", 60))
+        Assert.Equal(6D, Balance("voip"))
     End Sub
 
     <Fact>

@@ -227,8 +227,8 @@ Public Class Business
 				Repository.StartPackets.Add(SessionID, Packet)
 			End If
 
-			Dim CallType As String = CStr(Packet.GetAttribValue(h323_call_type)).ToLower
-			Dim CallOrigin As String = CStr(Packet.GetAttribValue(h323_call_origin)).ToLower
+			Dim CallType As String = LCase(CStr(Packet.GetAttribValue(h323_call_type)))
+			Dim CallOrigin As String = LCase(CStr(Packet.GetAttribValue(h323_call_origin)))
 
 			' The attribute value carries its own "name=" prefix, so the comparison includes
 			' it.
@@ -322,8 +322,8 @@ Public Class Business
 		DAL.SetDisconnect(Info)
 
 		If Settings.EnableVoIP Then
-			Dim CallType As String = CStr(Packet.GetAttribValue(h323_call_type)).ToLower
-			Dim CallOrigin As String = CStr(Packet.GetAttribValue(h323_call_origin)).ToLower
+			Dim CallType As String = LCase(CStr(Packet.GetAttribValue(h323_call_type)))
+			Dim CallOrigin As String = LCase(CStr(Packet.GetAttribValue(h323_call_origin)))
 
 			If CallType <> "h323-call-type=" & Settings.VoIP_Call_Type.ToLower Then
 				Trace.WriteLineIf(Settings.LogMode.TraceInfo, vbNewLine & Now & " --> VoIP: Stop Packet was ignored. " & CStr(Packet.GetAttribValue(h323_call_type)))
@@ -430,25 +430,30 @@ Public Class Business
 		If Settings.Notif_Credit_Lessthan >= 0 Then
 			List = DAL.GetEmailsToNotify(1)
 			Dim NewMailMsg As MailMessage = LoadMessage("Notify_Balance.xml")
-			For Each Email In List
-				NewMailMsg.To = Email
-				SmtpMail.Send(NewMailMsg)
-				Trace.WriteLineIf(Settings.LogMode.TraceVerbose, "Email Sent to :" & Email)
-				' Each address is quoted as a SQL string literal, with embedded quotes
-				' doubled.
-				Reset.Add("'" & Replace(Email, "'", "''") & "'")
-			Next
+			' A template that does not load (LoadMessage returns Nothing) sends no notice.
+			If Not NewMailMsg Is Nothing Then
+				For Each Email In List
+					NewMailMsg.To = Email
+					SmtpMail.Send(NewMailMsg)
+					Trace.WriteLineIf(Settings.LogMode.TraceVerbose, "Email Sent to :" & Email)
+					' Each address is quoted as a SQL string literal, with embedded quotes
+					' doubled.
+					Reset.Add("'" & Replace(Email, "'", "''") & "'")
+				Next
+			End If
 		End If
 
 		If Settings.Notif_Days_Befor >= 0 Then
 			List = DAL.GetEmailsToNotify(2)
 			Dim NewMailMsg As MailMessage = LoadMessage("Notify_ServiceEnd.xml")
-			For Each Email In List
-				NewMailMsg.To = Email
-				SmtpMail.Send(NewMailMsg)
-				Trace.WriteLineIf(Settings.LogMode.TraceVerbose, "Email Sent to :" & Email)
-				Reset.Add("'" & Replace(Email, "'", "''") & "'")
-			Next
+			If Not NewMailMsg Is Nothing Then
+				For Each Email In List
+					NewMailMsg.To = Email
+					SmtpMail.Send(NewMailMsg)
+					Trace.WriteLineIf(Settings.LogMode.TraceVerbose, "Email Sent to :" & Email)
+					Reset.Add("'" & Replace(Email, "'", "''") & "'")
+				Next
+			End If
 		End If
 
 		' Addresses are marked only after every send returns. A failed send stops the loop
@@ -586,11 +591,11 @@ Public Class Business
 
 	''' <summary>
 	''' Computes how many seconds Balance buys from CurrentTime, walking tariff periods forward.
-	''' Balance and CurrentTime are ByRef and are reduced and advanced as the recursion goes, so
-	''' a variable passed in changes in the caller. Example: fee 0.60/min, window 08:00–18:00,
+	''' Balance is reduced as the recursion goes, in a copy; CurrentTime is ByRef and is advanced, so
+	''' a variable passed for it changes in the caller. Example: fee 0.60/min, window 08:00–18:00,
 	''' time 08:00:00, balance 5 gives 0.01 per second and 500 seconds.
 	''' </summary>
-	Private Function AllowedSeconds(ByRef Balance As Decimal, ByRef CurrentTime As TimeSpan, ByVal StartTime As TimeSpan, ByVal EndTime As TimeSpan, ByVal Fee1 As Decimal, ByVal Fee2 As Decimal) As Long
+	Private Function AllowedSeconds(ByVal Balance As Decimal, ByRef CurrentTime As TimeSpan, ByVal StartTime As TimeSpan, ByVal EndTime As TimeSpan, ByVal Fee1 As Decimal, ByVal Fee2 As Decimal) As Long
 		Dim SelectedMinuteFee As Decimal
 		Dim SelectedEndTime As TimeSpan
 
@@ -732,10 +737,11 @@ Public Class Business
 
 		Try
 			Packet.SendPacket(s, Target)
-			s.Close()
 		Catch e As SocketException
 			Trace.WriteLineIf(Settings.LogMode.TraceError, "Error sending the Disconnect-Message: " & e.Message)
 			Exit Sub
+		Finally
+			s.Close()
 		End Try
 
 		' The connection is marked disconnected only after the request was sent.
@@ -750,6 +756,7 @@ Public Class Business
 			xmldoc.Load(System.IO.Path.Combine(System.AppDomain.CurrentDomain.BaseDirectory, FileName))
 		Catch e As XmlException
 			Settings.RadiusLog.WriteEntry(vbNewLine & "Error in LoadMessage: (" & FileName & ")" & Tools.GetAllErrorMessages(e), EventLogEntryType.Error)
+			Return Nothing
 		End Try
 
 		Dim Message As New MailMessage
