@@ -19,13 +19,19 @@ Public Class DictionaryTests
     End Sub
 
     <Fact>
-    Public Sub WithoutFileTheDictionaryIsEmpty()
+    Public Sub WithoutFileTheDictionaryIsEmptyAndOtherKeywordsAddNoAttribute()
         Dim Path As String = IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "radius.txt")
         File.Move(Path, Path & ".off")
         Try
             Dictionary.Load()
             Assert.Equal(0, Dictionary.Radius.Count)
+
+            File.WriteAllText(Path, "VENDOR Cisco 9" & vbLf & "ATTRIBUTE Service-Type 6 integer 1 1 0 0 1 0" & vbLf & "VALUE Service-Type Login-User 1" & vbLf)
+            Dictionary.Load()
+            Assert.Equal(6, Dictionary.GetAttrib("Service-Type").Code)
+            Assert.Equal(1, Dictionary.Radius.Count)
         Finally
+            File.Delete(Path)
             File.Move(Path & ".off", Path)
             Dictionary.Load()
         End Try

@@ -83,6 +83,9 @@ Public Class Dictionary
                         NewAttrib = New Attribute(GetTextParam(line, 3), 26, GetTextParam(line, 5).ToLower, CInt(GetTextParam(line, 4)), CInt(GetTextParam(line, 2)))
 
                         i = 6
+                    Else
+                        ' Other keywords, such as VALUE or VENDOR, add no attribute.
+                        Continue Do
                     End If
                     ' Val turns a missing or non-numeric column into 0.
                     NewAttrib.UsedIn.Add(PacketType.Access_Request, Val(GetTextParam(line, i)))
