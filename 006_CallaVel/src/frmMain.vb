@@ -100,7 +100,7 @@ Public Class frmMain
         txtComputerName.Text = NewMachineName
         txtStatus.ForeColor = Color.Red
         txtStatus.Text = Message
-        myService.ServiceName = ""
+        myService = New ServiceController
         butStart.Enabled = False
         butStop.Enabled = False
         grpCommands.Enabled = False
