@@ -57,6 +57,7 @@ Public Class DBInstaller
             Dim stream As Stream = assembly.GetManifestResourceStream(assembly.GetName.Name + "." + Name)
             reader = New StreamReader(stream)
             Dim result As String = reader.ReadToEnd
+            reader.Close()
             Return result
         Catch exception As Exception
             Throw exception
