@@ -137,6 +137,12 @@ Public Class BusinessTests
             Assert.Equal("over", Request.GetAttribValue("User-Name"))
             Assert.Equal("s2", Request.GetAttribValue("Acct-Session-Id"))
 
+            'A session of a NAS that is not a client gets no request
+            Dim Unknown As RadiusPacket = NewPacket(PacketType.Accounting_Request, "over", "Acct-Status-Type", 3, "Acct-Session-Id", "s5", "Acct-Session-Time", 200)
+            Unknown.SetAttrib("NAS-IP-Address", "127.0.0.2", True)
+            Business.AccountingOther(Unknown)
+            Sql("INSERT INTO Connected (LoginID, NasIP, AcctSessionId, StartTime, LastUpdate) VALUES (@p0, @p1, 's5', @p2, @p2)", "over", "127.0.0.2", Now.AddMinutes(-10))
+
             'The maintenance checks the connected sessions the same way
             Sql("INSERT INTO Connected (LoginID, NasIP, AcctSessionId, StartTime, LastUpdate) VALUES (@p0, @p1, 's3', @p2, @p2)", "over2", "127.0.0.1", Now.AddMinutes(-10))
             Business.ScheduledMaintenance(Nothing)

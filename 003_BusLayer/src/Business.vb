@@ -262,8 +262,9 @@ Public Class Business
 				If Settings.DisconnectMessage Then
 					'Check if the user is exceeding Credit/Time Limit
 					Dim ClientInfo As ClientInfo = Settings.Clients.GetClient(Info.NasIP)
-					' An IncomingPort of 0 means the client cannot take disconnect requests.
-					If ClientInfo.IncomingPort = 0 Then Exit Select
+					' A NAS that is not a client, or an IncomingPort of 0, cannot take disconnect
+					' requests.
+					If ClientInfo Is Nothing OrElse ClientInfo.IncomingPort = 0 Then Exit Select
 
 					Dim UserInfo As New LoginInfo
 					UserInfo.LoginID = CType(Packet.GetAttribValue("User-Name"), String)
@@ -493,7 +494,7 @@ Public Class Business
 			Dim User As ConnectedInfo
 			For Each User In UsersToCheck
 				Dim ClientInfo As ClientInfo = Settings.Clients.GetClient(User.NasIP)
-				If ClientInfo.IncomingPort <> 0 Then
+				If Not ClientInfo Is Nothing AndAlso ClientInfo.IncomingPort <> 0 Then
 					If User.ExpirationDate <= Now Then
 						SendDisconnectMessage(User, ClientInfo)
 					Else
