@@ -58,9 +58,7 @@ Public Class Business
 		If Not Settings.EnableVoIP Or Settings.VoIP_Check_Password Then
 			Dim Sec As New Security
 			' EAPType is mapped to the enum by name. A value with no matching name throws.
-			Dim Res As Integer = Sec.CheckPassword(Packet, UserInfo.LoginID, UserInfo.Password, [Enum].Parse(GetType(Common.EAPTypes), UserInfo.EAPType.ToString))
-
-			Sec = Nothing
+			Dim Res As Integer = Sec.CheckPassword(Packet, UserInfo.LoginID, UserInfo.Password, [Enum].Parse(GetType(Common.EAPTypes), UserInfo.EAPType))
 			If Res <> 1 Then Return Res
 		End If
 
@@ -187,16 +185,13 @@ Public Class Business
 		' Without custom attributes, the reply is complete here.
 		If Not Settings.LoadCustomAttributes Then Return 1
 
-		Dim Attribs As HybridDictionary = DAL.LoadCustomAttribs(UserInfo.ServiceID, UserInfo.CustomerID)
-
 		Dim CAttrib As CustomAttrib
 		' A custom attribute is added only when its condition holds. Names unknown to the
 		' dictionary are logged and skipped.
-		For Each CAttrib In Attribs.Values
+		For Each CAttrib In DAL.LoadCustomAttribs(UserInfo.ServiceID, UserInfo.CustomerID).Values
 			Dim DictAttrib As Attribute = Dictionary.GetAttrib(CAttrib.Name)
 			If Not DictAttrib Is Nothing Then
-				Dim Result As Boolean = EvaluateAttribute(Packet, CAttrib.EvalName, CAttrib.EvalType, CAttrib.EvalValue)
-				If Result Then
+				If EvaluateAttribute(Packet, CAttrib.EvalName, CAttrib.EvalType, CAttrib.EvalValue) Then
 					Packet.SetAttrib(CAttrib.Name, CAttrib.Value, True)
 				End If
 			Else
@@ -244,7 +239,7 @@ Public Class Business
 		End If
 
 		Dim Info As AccountingData = CreateAccountingInfo(Packet)
-		Dim Res As Integer = DAL.SetConnectedInfo(Info)
+		DAL.SetConnectedInfo(Info)
 	End Sub
 
 	Sub AccountingOther(ByVal Packet As Common.RadiusPacket) Implements Common.IBusiness.AccountingOther
@@ -257,7 +252,7 @@ Public Class Business
 		Select Case CType(Packet.GetAttribValue("Acct-Status-Type"), Integer)
 			' Acct-Status-Type 3 is Interim-Update.
 			Case 3
-				Dim Res As Integer = DAL.SetInterim(Info)
+				DAL.SetInterim(Info)
 
 				If Settings.DisconnectMessage Then
 					'Check if the user is exceeding Credit/Time Limit
@@ -520,11 +515,11 @@ Public Class Business
 			' Keys are collected first because removing entries while enumerating Values
 			' breaks the enumeration.
 			Dim Removed As New StringCollection
-			Dim Pckt As RadiusPacket
-			For Each Pckt In Repository.StartPackets.Values
-				If Pckt.DateCreated < Now.AddHours(-24) Then
+			Dim StartPacket As RadiusPacket
+			For Each StartPacket In Repository.StartPackets.Values
+				If StartPacket.DateCreated < Now.AddHours(-24) Then
 					' This is the same key AccountingStart stored the packet under.
-					Removed.Add(CStr(Pckt.GetAttribValue("h323-conf-id")))
+					Removed.Add(CStr(StartPacket.GetAttribValue(h323_conf_id)))
 				End If
 			Next
 
@@ -555,15 +550,14 @@ Public Class Business
 		Return ByteUtils.MergeArrays(res, Value)
 	End Function
 
-	Private Sub RemoveStartPacketFromRepository(ByVal h323_conf_id As Object)
-		If h323_conf_id Is Nothing Then Exit Sub
+	Private Sub RemoveStartPacketFromRepository(ByVal SessionID As Object)
+		If SessionID Is Nothing Then Exit Sub
 
-		Repository.StartPackets.Remove(CStr(h323_conf_id))
+		Repository.StartPackets.Remove(CStr(SessionID))
 	End Sub
 
 	Private Function CreateAccountingInfo(ByRef Packet As RadiusPacket) As AccountingData
-		Dim Info As New AccountingData(CStr(Packet.GetAttribValue("User-Name")), CStr(Packet.GetAttribValue("NAS-IP-Address")), CStr(Packet.GetAttribValue("NAS-Port")), CType(Packet.GetAttribValue("Framed-IP-Address"), String), CType(Packet.GetAttribValue("Acct-Session-Id"), String), Now)
-		Return Info
+		Return New AccountingData(CStr(Packet.GetAttribValue("User-Name")), CStr(Packet.GetAttribValue("NAS-IP-Address")), CStr(Packet.GetAttribValue("NAS-Port")), CType(Packet.GetAttribValue("Framed-IP-Address"), String), CType(Packet.GetAttribValue("Acct-Session-Id"), String), Now)
 	End Function
 
 	''' <summary>
@@ -650,15 +644,9 @@ Public Class Business
 	''' total.
 	''' </summary>
 	Private Sub CheckSurcharges(ByVal Packet As RadiusPacket, ByRef ServiceID As Integer, ByRef Fee1 As Decimal, ByRef Fee2 As Decimal, ByRef PerCall As Decimal)
-		Dim Attribs As HybridDictionary = DAL.LoadSurcharges(ServiceID)
-
-		Dim Matched As Boolean
-
 		Dim Charge As Surcharge
-		For Each Charge In Attribs.Values
-			Matched = EvaluateAttribute(Packet, Charge.EvalName, Charge.EvalType, Charge.EvalValue)
-
-			If Matched Then
+		For Each Charge In DAL.LoadSurcharges(ServiceID).Values
+			If EvaluateAttribute(Packet, Charge.EvalName, Charge.EvalType, Charge.EvalValue) Then
 				If Charge.Type = 0 Then
 					Fee1 += Charge.Value
 					Fee2 += Charge.Value
@@ -710,14 +698,14 @@ Public Class Business
 	End Function
 
 	Private Sub LogPacket(ByVal Packet As RadiusPacket, ByVal TargetIP As String)
-		Dim val As New PacketData([Enum].GetName(GetType(PacketType), Packet.Code), TargetIP)
+		Dim Entry As New PacketData([Enum].GetName(GetType(PacketType), Packet.Code), TargetIP)
 
 		Dim name As String
 		For Each name In Settings.LogColumns
-			val.Attribs.Add(name, Packet.GetAttribValue(name))
+			Entry.Attribs.Add(name, Packet.GetAttribValue(name))
 		Next
 
-		DAL.WritePacketLog(val)
+		DAL.WritePacketLog(Entry)
 	End Sub
 
 	Private Sub SendDisconnectMessage(ByVal User As ConnectedInfo, ByVal Client As ClientInfo)
@@ -733,7 +721,7 @@ Public Class Business
 		If User.IP <> "" Then Packet.SetAttrib("Framed-IP-Address", User.IP)
 		If User.AcctSessionId <> "" Then Packet.SetAttrib("Acct-Session-Id", User.AcctSessionId)
 
-		Dim Target As New IPEndPoint(IPAddress.Parse(User.NasIP), CType(Client.IncomingPort, Integer))
+		Dim Target As New IPEndPoint(IPAddress.Parse(User.NasIP), Client.IncomingPort)
 		Dim s As New Socket(AddressFamily.InterNetwork, SocketType.Dgram, ProtocolType.Udp)
 
 		Try
