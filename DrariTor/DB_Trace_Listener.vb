@@ -13,14 +13,10 @@ Public Class DB_Trace_Listener
         Me.Name = name
     End Sub
     Public Overrides Sub Write(ByVal message As String)
-        Dim o As New Business
-        err_id = o.WriteError(message, err_id)
-        o = Nothing
+        err_id = New Business().WriteError(message, err_id)
     End Sub
     Public Overrides Sub WriteLine(ByVal message As String)
-        Dim o As New Business
-        o.WriteError(message, err_id)
-        o = Nothing
+        Call New Business().WriteError(message, err_id)
         ' Zero makes the next message start a new record.
         err_id = 0
     End Sub
