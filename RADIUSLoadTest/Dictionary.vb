@@ -61,7 +61,7 @@ Public Class Dictionary
         Dim line As String
         Dim NewAttrib As Attribute
         Dim i As Integer
-        Dim ss As String
+        Dim Keyword As String
         Try
             'Открываем файл для чтения
             tfIn = New System.IO.StreamReader(System.IO.Path.Combine(System.AppDomain.CurrentDomain.BaseDirectory, "radius.txt"))
@@ -71,13 +71,13 @@ Public Class Dictionary
                 'Удаляем из строки все табулы
                 line = Trim(line.Replace(Chr(9), " "))
                 If Not (Left(line, 1) = "#" Or line = "") Then
-                    ss = GetTextParam(line, 1).ToUpper
-                    If ss = "ATTRIBUTE" Then
+                    Keyword = GetTextParam(line, 1).ToUpper
+                    If Keyword = "ATTRIBUTE" Then
                         NewAttrib = New Attribute(GetTextParam(line, 2), CInt(GetTextParam(line, 3)), GetTextParam(line, 4).ToLower)
 
                         ' Packet-type columns start right after name, code and type.
                         i = 5
-                    ElseIf ss = "VENDORATTR" Then
+                    ElseIf Keyword = "VENDORATTR" Then
                         ' VENDORATTR columns are vendor, name, VSA code, type; every vendor
                         ' attribute gets RADIUS code 26 (Vendor-Specific).
                         NewAttrib = New Attribute(GetTextParam(line, 3), 26, GetTextParam(line, 5).ToLower, CInt(GetTextParam(line, 4)), CInt(GetTextParam(line, 2)))
@@ -115,21 +115,21 @@ Public Class Dictionary
     ''' Returns the N-th space-separated token, or "" if there are fewer. LTrim skips repeated
     ''' spaces, so "ATTRIBUTE  User-Name 1" with N=2 gives "User-Name".
     ''' </summary>
-    Private Shared Function GetTextParam(ByVal LLL As String, ByVal N As Integer) As String
+    Private Shared Function GetTextParam(ByVal Line As String, ByVal N As Integer) As String
         Dim i, pos As Integer
-        Dim ss As String = LLL
+        Dim Rest As String = Line
 
         For i = 1 To N
-            pos = InStr(ss, " ")
+            pos = InStr(Rest, " ")
             If pos = 0 Then
                 If i = N Then
-                    Return ss
+                    Return Rest
                 Else
                     Return ""
                 End If
             End If
-            GetTextParam = Left(ss, pos - 1)
-            ss = LTrim(Mid(ss, pos + 1))
+            GetTextParam = Left(Rest, pos - 1)
+            Rest = LTrim(Mid(Rest, pos + 1))
         Next
     End Function
 End Class
