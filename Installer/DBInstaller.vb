@@ -66,26 +66,26 @@ Public Class DBInstaller
     End Function
 
     Protected Sub AddDBTable(ByVal Server As String, ByVal Port As String, ByVal UID As String, ByVal PWD As String)
-        ' Creates a new database named radius
+        ' Creates a new database named DrariTor
         Dim cmd As SqlCommand
         Try
 
-            Dim DataSource As String
-            DataSource = "Server=" & Server
+            Dim ConnectionString As String
+            ConnectionString = "Server=" & Server
             ' The port goes after a comma as "server,port". An empty or missing port leaves
             ' the server's default.
-            If Port <> "" Then DataSource = DataSource & "," & Port
-            DataSource = DataSource & ";initial catalog=master;"
+            If Port <> "" Then ConnectionString = ConnectionString & "," & Port
+            ConnectionString = ConnectionString & ";initial catalog=master;"
             ' With no user ID, the installing account's Windows login is used and the password
             ' is ignored.
             If UID = "" Then
-                DataSource = DataSource & "integrated security=SSPI;"
+                ConnectionString = ConnectionString & "integrated security=SSPI;"
             Else
-                DataSource = DataSource & "User ID=" & UID & ";Password=" & PWD & ";"
+                ConnectionString = ConnectionString & "User ID=" & UID & ";Password=" & PWD & ";"
             End If
 
             ' Create a database connection.
-            Dim conDb As New SqlConnection(DataSource)
+            Dim conDb As New SqlConnection(ConnectionString)
 
             'Sql commandes array
             Dim sql() As String = Split(GetSql("sql.txt"), "Go" & Environment.NewLine(), , CompareMethod.Text)
