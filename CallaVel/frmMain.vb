@@ -16,7 +16,7 @@ Public Class frmMain
     Private myService As New ServiceController
     Private NewMachineName As String
 
-    Private Sub Form1_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
+    Private Sub frmMain_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
         ' "." is the local computer.
         NewMachineName = "."
         ConnectToService()
