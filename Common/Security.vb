@@ -36,7 +36,7 @@ Public Class Security
         Dim Key As String = Convert.ToBase64String(If(Packet.GetAttribValue("State"), New Byte() {}))
         Dim Sent As Byte() = Challenges(Key)
         Challenges.Remove(Key)
-        If EAPType = EAPTypes.MD5 And Eap(4) = 4 And Sent IsNot Nothing Then
+        If EAPType = EAPTypes.MD5 And Eap(4) = EAPTypes.MD5 And Sent IsNot Nothing Then
             If Matches(ByteUtils.MD5(New Byte() {Id}, Encoding.UTF8.GetBytes(Password), Sent), Eap, 6) Then Result = 1
         End If
         'EAP-Success (3) или EAP-Failure (4)
